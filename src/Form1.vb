@@ -690,6 +690,44 @@ Public Class Form1
 
     End Sub
 
+    'パターン削除
+    Private Sub btnPatternDelete_Click(sender As Object, e As EventArgs) Handles btnPatternDelete.Click
+        If cmbPattern.Text = "標準レイアウト" Then
+            MessageBox.Show("標準レイアウトは削除できません")
+            Exit Sub
+        End If
+
+        If DialogResult.Yes = MessageBox.Show(
+                    "パターンを削除してもいいですか",
+                    "削除の確認",
+                    MessageBoxButtons.YesNo
+                        ) Then
+            Dim Xname As String = cmbPattern.Text
+            patternDelete(Xname)
+        End If
+    End Sub
+
+    'Pattern Delete
+    Private Sub patternDelete(ByVal patternName As String)
+        'EXEファイルのパス
+        Dim ExeCheckPath As String
+        ExeCheckPath = System.Reflection.Assembly.GetExecutingAssembly().Location
+        'EXEがあるディレクトリ
+        ExeCheckPath = System.IO.Path.GetDirectoryName(ExeCheckPath)
+        Dim layOutDir As New DirectoryInfo(ExeCheckPath & "\layout\")
+
+        Try
+            File.Delete(layOutDir.FullName & patternName & ".xlsx")
+            ' Taking the chosen name out of the list clears the selection; saveFlg keeps that
+            ' change from loading a layout.
+            saveFlg = True
+            cmbPattern.Items.Remove(patternName)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
+        End Try
+
+    End Sub
+
     'コンボボックスの選択が終わった時
 
     Private Sub dgv1_CellEndEdit(sender As Object, e As DataGridViewCellEventArgs) Handles dgv1.CellEndEdit

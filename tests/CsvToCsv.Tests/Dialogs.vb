@@ -29,7 +29,8 @@ Public Module Dialogs
                     End If
                     If field IsNot Nothing Then
                         field.Text = reply
-                        CType(dialog.AcceptButton, Button).PerformClick()
+                        Dim accept = If(TryCast(dialog.AcceptButton, Button), dialog.Controls.OfType(Of Button)().First(Function(b) b.DialogResult = DialogResult.OK))
+                        accept.PerformClick()
                     Else
                         dialog.Controls.OfType(Of Button)().First(Function(b) b.Text = reply).PerformClick()
                     End If
