@@ -1490,9 +1490,9 @@ Public Class Form1
                     ' and is reported by the Catch below.
                     Dim textLine() As String = Split(stdDateTxt, vbLf)
                     If textLine(UBound(textLine)) = "" Then
-                        stdRow = UBound(textLine) - 2
-                    Else
                         stdRow = UBound(textLine) - 1
+                    Else
+                        stdRow = UBound(textLine)
                     End If
 
                     stdCol = UBound((Split(textLine(0), ",")))

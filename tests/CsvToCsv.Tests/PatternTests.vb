@@ -1,37 +1,7 @@
 Imports MiniExcelLibs
 
 Public Class PatternTests
-    Implements IDisposable
-
-    Private ReadOnly layoutDir As String = Path.Combine(Path.GetDirectoryName(GetType(CsvToCsv.Form1).Assembly.Location), "layout")
-    Private ReadOnly form As New CsvToCsv.Form1
-
-    Public Sub New()
-        Dialogs.Answer(AddressOf form.Show)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        form.Dispose()
-        For Each file In Directory.GetFiles(layoutDir, "テスト*")
-            IO.File.Delete(file)
-        Next
-    End Sub
-
-    Private ReadOnly Property Pattern As ComboBox
-        Get
-            Return CType(form.Controls("cmbPattern"), ComboBox)
-        End Get
-    End Property
-
-    Private ReadOnly Property Grid As DataGridView
-        Get
-            Return CType(form.Controls("dgv1"), DataGridView)
-        End Get
-    End Property
-
-    Private Function Click(button As String, ParamArray answers As String()) As List(Of String)
-        Return Dialogs.Answer(AddressOf CType(form.Controls(button), Button).PerformClick, answers)
-    End Function
+    Inherits FormTest
 
     Private Function GridRows() As String()
         Return Grid.Rows.Cast(Of DataGridViewRow)().Select(
