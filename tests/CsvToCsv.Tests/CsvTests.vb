@@ -160,6 +160,28 @@ Public Class CsvTests
     End Sub
 
     <Fact>
+    Public Sub TheIniNamesTheOutputFileOfThePatternElseTheSettingsDo()
+        Dim input = WriteCsv("in.csv", "番号", "A001")
+        Dim ini = Path.Combine(layoutDir, "csvtocsv.ini")
+        SetAppSettings("out.csv", temp)
+        File.WriteAllText(ini, "[other]" & vbLf & "out=other.csv" & vbLf & "[標準レイアウト]" & vbLf & "OUT = " & temp.Replace("/", "\") & "\ini.csv" & vbLf)
+        ReadInput(input)
+        Click("btnCsvWrite", "OK")
+        Assert.Equal("A001,,,,1," & today, ReadOutput(Path.Combine(temp, "ini.csv")).Single())
+
+        File.WriteAllText(ini, "[標準レイアウト]" & vbLf & "out=bare.csv" & vbLf)
+        ReadInput(input)
+        Click("btnCsvWrite", "OK")
+        Assert.True(File.Exists(Path.Combine(temp, "bare.csv")))
+
+        File.WriteAllText(ini, "[other]" & vbLf & "out=other.csv" & vbLf)
+        ReadInput(input)
+        Click("btnCsvWrite", "OK")
+        Assert.True(File.Exists(Path.Combine(temp, "out.csv")))
+        Assert.False(File.Exists(Path.Combine(temp, "other.csv")))
+    End Sub
+
+    <Fact>
     Public Sub ARecordWithTooManyFieldsIsReportedAndReadingStopsThere()
         SetAppSettings("out.csv", temp)
 

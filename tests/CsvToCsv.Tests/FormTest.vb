@@ -5,8 +5,8 @@ Imports MiniExcelLibs
 
 ''' <summary>
 ''' A Form1 started as the program starts it, with the ways a user reaches it: its controls, its
-''' buttons (with their dialogs answered), and the files and settings it reads. Files a test puts
-''' in layout/ start with テスト; they, the test's folder and the settings are cleared after it.
+''' buttons (with their dialogs answered), and the files and settings it reads. The files a test
+''' puts beside the program, its folder and the settings are cleared after it.
 ''' </summary>
 Public MustInherit Class FormTest
     Implements IDisposable
@@ -23,7 +23,7 @@ Public MustInherit Class FormTest
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         form.Dispose()
-        For Each file In Directory.GetFiles(layoutDir, "テスト*").Concat(Directory.GetFiles(layoutDir, "postk2.xlsx")).Concat(Directory.GetFiles(exeDir, "TCONV.xlsx"))
+        For Each file In Directory.GetFiles(layoutDir).Where(Function(f) Path.GetFileName(f) <> "標準レイアウト.xlsx").Append(Path.Combine(exeDir, "TCONV.xlsx"))
             IO.File.Delete(file)
         Next
         Directory.Delete(temp, True)
