@@ -94,7 +94,8 @@ Public MustInherit Class FormTest
         Dim system = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic).GetValue(Nothing)
         Dim config = CType(system.GetType().GetField("cfg", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(system), System.Configuration.Configuration)
         For Each setting In {("Csv Name", csvName), ("Csv Path", csvPath), ("Date Table", dateTable), ("Command File", commandFile)}
-            config.AppSettings.Settings(setting.Item1).Value = setting.Item2
+            config.AppSettings.Settings.Remove(setting.Item1)
+            config.AppSettings.Settings.Add(setting.Item1, setting.Item2)
         Next
     End Sub
 End Class
