@@ -76,7 +76,9 @@ Namespace Global.System.Data.OleDb
             Dim text As String = SelectCommand.CommandText
             Dim start As Integer = text.IndexOf("["c) + 1
             Dim sheetName As String = text.Substring(start, text.LastIndexOf("$]") - start)
+#Disable Warning BC40000 ' Obsolete only because it reads the whole sheet, which Fill does too.
             Dim sheet As DataTable = MiniExcel.QueryAsDataTable(SelectCommand.Connection.DataSource, useHeaderRow:=True, sheetName:=sheetName)
+#Enable Warning BC40000
             dataTable.Load(sheet.CreateDataReader())
             Return sheet.Rows.Count
         End Function

@@ -39,29 +39,35 @@ Public Class PatternTests
 
     <Fact>
     Public Sub UpdateRewritesTheChosenPatternOnYes()
-        Click("BtnPatternAdd", "テスト更新", "OK")
-        Pattern.SelectedItem = "標準レイアウト"
-        Pattern.SelectedItem = "テスト更新"
+        RegisterAndChoose("テスト更新")
         Grid.Rows(0).Cells(6).Value = "更新後"
 
         Assert.Equal({"パターンを更新してもいいですか"}, Click("btnPatternUpdate", "No"))
-        Assert.Equal("", FirstFixedValue("テスト更新"))
+        Assert.Null(FirstFixedValue("テスト更新"))
         Dim messages = Click("btnPatternUpdate", "Yes", "OK")
 
         Assert.Equal("パターンが「テスト更新」が更新されました", messages.Last())
         Assert.Equal("更新後", FirstFixedValue("テスト更新"))
     End Sub
 
+    ''' <summary>
+    ''' Registers the grid as a pattern and chooses it; registering selects the name without
+    ''' loading it, so the choice goes through 標準レイアウト.
+    ''' </summary>
+    Private Sub RegisterAndChoose(name As String)
+        Click("BtnPatternAdd", name, "OK")
+        Pattern.SelectedItem = "標準レイアウト"
+        Pattern.SelectedItem = name
+    End Sub
+
     Private Function FirstFixedValue(name As String) As String
-        Dim table = MiniExcel.QueryAsDataTable(Path.Combine(layoutDir, name & ".xlsx"), sheetName:=name)
-        Return table.Rows(0)(5).ToString()
+        Dim first = CType(MiniExcel.Query(Path.Combine(layoutDir, name & ".xlsx"), useHeaderRow:=True, sheetName:=name).First(), IDictionary(Of String, Object))
+        Return CStr(first("固定値データ"))
     End Function
 
     <Fact>
     Public Sub DeleteRemovesTheFileAndTheListEntry()
-        Click("BtnPatternAdd", "テスト削除", "OK")
-        Pattern.SelectedItem = "標準レイアウト"
-        Pattern.SelectedItem = "テスト削除"
+        RegisterAndChoose("テスト削除")
 
         Dim messages = Click("btnPatternDelete", "Yes")
 
