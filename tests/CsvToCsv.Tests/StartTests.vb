@@ -21,36 +21,35 @@ Public Class StartTests
     End Sub
 
     ''' <summary>
-    ''' Application.Exit leaves a quit in its thread's message queue, which would end the next
-    ''' dialog shown on that thread; a test that exits runs on a thread of its own.
+    ''' Runs Form1 in a message loop on a thread of its own, as the program runs its main form, and
+    ''' returns the dialogs' messages when the loop ends. Application.Exit ends such a loop through
+    ''' its form, with nothing left behind in the queues of the other tests.
     ''' </summary>
-    Private Shared Sub OnOwnThread(test As Action)
+    Private Shared Function RunProgram(answers As String(), Optional whenShown As Action(Of Form) = Nothing) As List(Of String)
+        Dim messages As List(Of String) = Nothing
         Dim failure As Exception = Nothing
         Dim thread As New Threading.Thread(
             Sub()
+                Dim form As New CsvToCsv.Form1
+                If whenShown IsNot Nothing Then AddHandler form.Shown, Sub() whenShown(form)
                 Try
-                    test()
+                    messages = Dialogs.Answer(Sub() Application.Run(form), answers)
                 Catch ex As Exception
                     failure = ex
                 End Try
             End Sub)
         thread.Start()
-        thread.Join()
+        Assert.True(thread.Join(60000))
         If failure IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(failure).Throw()
-    End Sub
+        Return messages
+    End Function
 
     <Fact>
     Public Sub AStartPastTheLimitSaysSoAndExits()
         Dim limit = Settings("ExpireDate")
         Settings("ExpireDate") = DateTime.Now.AddDays(-1).ToShortDateString()
         Try
-            OnOwnThread(
-                Sub()
-                    Using form As New CsvToCsv.Form1
-                        Assert.Equal({"使用期限が過ぎましたのでこのプログラムは起動できません"}, Dialogs.Answer(AddressOf form.Show, "OK"))
-                        Assert.True(form.IsDisposed)
-                    End Using
-                End Sub)
+            Assert.Equal({"使用期限が過ぎましたのでこのプログラムは起動できません"}, RunProgram({"OK"}))
         Finally
             Settings("ExpireDate") = limit
         End Try
@@ -58,13 +57,6 @@ Public Class StartTests
 
     <Fact>
     Public Sub ExitEndsTheProgram()
-        OnOwnThread(
-            Sub()
-                Using form As New CsvToCsv.Form1
-                    Dialogs.Answer(AddressOf form.Show)
-                    CType(form.Controls("btnExit"), Button).PerformClick()
-                    Assert.True(form.IsDisposed)
-                End Using
-            End Sub)
+        Assert.Empty(RunProgram({}, Sub(form) CType(form.Controls("btnExit"), Button).PerformClick()))
     End Sub
 End Class
