@@ -21,7 +21,7 @@ Public MustInherit Class FormTest
         Dialogs.Answer(AddressOf form.Show)
     End Sub
 
-    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+    Public Sub Dispose() Implements IDisposable.Dispose
         form.Dispose()
         For Each file In Directory.GetFiles(layoutDir).Where(Function(f) Path.GetFileName(f) <> "標準レイアウト.xlsx").Append(Path.Combine(exeDir, "TCONV.xlsx"))
             IO.File.Delete(file)
