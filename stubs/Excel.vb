@@ -32,12 +32,8 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 For Each row As IDictionary(Of String, Object) In MiniExcel.Query(fileName, useHeaderRow:=False, sheetName:=sheetName)
                     r += 1
                     For Each cell In row
-                        ' The keys are the column letters: A, B, ..., Z, AA, ...
-                        Dim c As Integer = 0
-                        For Each letter As Char In cell.Key
-                            c = c * 26 + AscW(letter) - AscW("A"c) + 1
-                        Next
-                        sheet.SetValue(r, c, cell.Value)
+                        ' The keys are the column letters.
+                        sheet.SetValue(r, Worksheet.ColumnNumber(cell.Key), cell.Value)
                     Next
                 Next
                 book.Sheets.Add(sheet)
@@ -99,14 +95,21 @@ Namespace Global.Microsoft.Office.Interop.Excel
         End Property
 
         Private Function AddressRange(address As String) As Range
-            Dim c As Integer = 0
-            Dim k As Integer = 0
-            Do While Char.IsLetter(address(k))
-                c = c * 26 + AscW(Char.ToUpper(address(k))) - AscW("A"c) + 1
-                k += 1
-            Loop
-            Dim r As Integer = CInt(address.Substring(k))
+            Dim letters As String = address.TrimEnd("0123456789".ToCharArray()).ToUpper()
+            Dim r As Integer = CInt(address.Substring(letters.Length))
+            Dim c As Integer = ColumnNumber(letters)
             Return New Range(Me, r, c, r, c)
+        End Function
+
+        ''' <summary>
+        ''' The number of a column named by letters: A is 1, Z is 26, AA is 27.
+        ''' </summary>
+        Friend Shared Function ColumnNumber(letters As String) As Integer
+            Dim c As Integer = 0
+            For Each letter As Char In letters
+                c = c * 26 + AscW(letter) - AscW("A"c) + 1
+            Next
+            Return c
         End Function
 
         ''' <summary>
