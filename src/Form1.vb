@@ -312,14 +312,20 @@ Public Class Form1
                         & "Extended Properties=""Excel 12.0 xml;HDR=YES;""")
         End If
 
-        ' データベースを開く
-        dbConn.Open()
-        ' Only the first sheet row returned by the schema is used. "$" is removed because xlRead
-        ' adds it back.
-        sheetName = _
-              dbConn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, _
-                                         New Object() {Nothing, Nothing, Nothing, "TABLE"}) _
-                    .Rows(0)("TABLE_NAME").ToString().Replace("$", "")
+        Try
+            ' データベースを開く
+            dbConn.Open()
+            ' Only the first sheet row returned by the schema is used. "$" is removed because xlRead
+            ' adds it back.
+            sheetName = _
+                  dbConn.GetOleDbSchemaTable(OleDb.OleDbSchemaGuid.Tables, _
+                                             New Object() {Nothing, Nothing, Nothing, "TABLE"}) _
+                        .Rows(0)("TABLE_NAME").ToString().Replace("$", "")
+        Finally
+            'リソース解放
+            dbConn.Close()
+            dbConn.Dispose()
+        End Try
 
         Return sheetName
 
