@@ -866,6 +866,8 @@ Public Class Form1
             'csvデータを書く
             For i As Integer = 0 To CsvDataTable.Rows.Count - 1
                 strOutData = EditData(i)
+                ' The form is closed when @TCONV has no table: the run stops with no more rows.
+                If IsDisposed Then Exit Sub
                 csvWrite.WriteLine(strOutData)
                 ' After a failure this holds the number of data rows written before the error.
                 writeRow = i + 1
@@ -929,6 +931,8 @@ Public Class Form1
         Dim dRow As DataRow = CsvDataTable.Rows(i)
 
         For j As Integer = 0 To dgv1.Rows.Count - 1
+            ' @TCONV without its table closes the form, and the record ends there.
+            If IsDisposed Then Exit For
 
             Dim row As DataGridViewRow = dgv1.Rows(j)
             ' A column number of 0, or one not less than cmbCsvColumn.Items.Count, means the row

@@ -112,8 +112,9 @@ Public Class CsvTests
 
         Dim messages = Click("btnCsvWrite", "OK", "OK", "OK", "OK")
 
-        Assert.StartsWith("TCONV.XLSXが存在しないため", messages(0))
+        Assert.StartsWith("TCONV.XLSXが存在しないため", Assert.Single(messages))
         Assert.True(form.IsDisposed)
+        Assert.Empty(ReadOutput(Path.Combine(temp, "out.csv")))
 
         WriteSheet(Path.Combine(exeDir, "TCONV.xlsx"), "変換表", {"元", "先"}, {"A", "X1"}, {"B", "X2"})
         UseLayout({"変換", "X", 5, Nothing, "", "@TCONV(1)"}, {"コード", "X", 5, 1, "", ""})
