@@ -1017,7 +1017,11 @@ Public Class Form1
                                 ' length1 characters. For type J this count is taken after the
                                 ' full-width conversion.
                                 If textValue.Length > length1 Then
-                                    csvData += (textValue.Substring(0, length1) + ",")
+                                    textValue = textValue.Substring(0, length1)
+                                End If
+                                '出力データにカンマが含まれていた時にダブルクォーテーションで囲まないとcsv化できない
+                                If InStr(textValue, ",") > 0 Then
+                                    csvData += """" & textValue & ""","
                                 Else
                                     csvData += (textValue + ",")
 
@@ -1025,8 +1029,12 @@ Public Class Form1
                             End If
                         Else
                             ' On the last layout row the value is written whole, with no length
-                            ' cut and no quoting.
-                            csvData += (textValue + ",")
+                            ' cut, and quoted when it contains a comma.
+                            If InStr(textValue, ",") > 0 Then
+                                csvData += """" & textValue & ""","
+                            Else
+                                csvData += (textValue + ",")
+                            End If
 
                         End If
 
@@ -1067,7 +1075,7 @@ Public Class Form1
                     Case "X", "9"
                         ' An empty source value falls back to the fixed value, quoted when it
                         ' contains a comma.
-                        If dRow(col - 1) = "" Then
+                        If dRow(col - 1).ToString() = "" Then
                             type = row.Cells(1).Value.ToString()
                             length1 = row.Cells(2).Value
                             fixedValue = row.Cells(6).Value.ToString()

@@ -56,17 +56,18 @@ Public Class CsvTests
     <Fact>
     Public Sub FieldTypesAreCutQuotedAndSplitOverRows()
         SetAppSettings("out.csv", temp)
-        UseLayout({"X", "X", 10, 1, "固定,値", ""}, {"9", "9", 5, 2, "0", ""}, {"J", "J", 3, 3, "", ""},
+        UseLayout({"X", "X", 10, 1, "固定,値", ""}, {"N", "N", 2, 1, "", ""}, {"9", "9", 5, 2, "0", ""}, {"J", "J", 3, 3, "", ""},
                   {"N1", "N", 2, 4, "", ""}, {"N2", "N", 2, 4, "", ""},
                   {"J1", "J", 1, 5, "", ""}, {"J2", "J", 1, 5, "", ""}, {"J3", "J", 1, 5, "", ""},
                   {"D6", "D", 6, 6, "", ""}, {"D8", "D", 8, 6, "", ""}, {"D0", "D", 8, 7, "", ""},
                   {"固定", "X", 3, Nothing, "固定", ""}, {"最後", "N", 2, 8, "", ""})
-        ReadInput(WriteCsv("in.csv", "c1,c2,c3,c4,c5,c6,c7,c8", """a,b"",123,abcde,ABCDE,xyz,2026/12/01,,LONGVALUE", ",,ab,AB,x,20261202,,Z"))
+        ReadInput(WriteCsv("in.csv", "c1,c2,c3,c4,c5,c6,c7,c8", """a,b"",123,abcde,ABCDE,xyz,2026/12/01,,""LONG,VALUE""", ",,ab,AB,x,20261202,,Z", "short"))
 
         Click("btnCsvWrite", "OK")
 
-        Assert.Equal({"""a,b"",123,ａｂｃ,""AB"",""CD"",""ｘ"",""ｙ"",""ｚ"",261201,20261201,0,固定,LONGVALUE",
-                      """固定,値"",0,ａｂ,""AB"","""",""ｘ"","""","""",261202,20261202,0,固定,Z"}, ReadOutput(Path.Combine(temp, "out.csv")))
+        Assert.Equal({"""a,b"",""a,"",123,ａｂｃ,""AB"",""CD"",""ｘ"",""ｙ"",""ｚ"",261201,20261201,0,固定,""LONG,VALUE""",
+                      """固定,値"",,0,ａｂ,""AB"","""",""ｘ"","""","""",261202,20261202,0,固定,Z",
+                      "short,sh,0,,"""","""","""","""","""",0,0,0,固定,"}, ReadOutput(Path.Combine(temp, "out.csv")))
     End Sub
 
     <Fact>
