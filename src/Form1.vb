@@ -1505,7 +1505,7 @@ Public Class Form1
 
                     ' Row 0 of the file is treated as a header, and data is read from row 1. The
                     ' column count comes from the header line; a data line with more fields throws
-                    ' and is reported by the Catch below.
+                    ' and is reported by the Catch below, which then returns a 1x1 table, as with no file.
                     Dim textLine() As String = Split(stdDateTxt, vbLf)
                     If textLine(UBound(textLine)) = "" Then
                         stdRow = UBound(textLine) - 1
@@ -1527,6 +1527,7 @@ Public Class Form1
                     stbl = prmstbl
                 Catch ex As Exception
                     MessageBox.Show(ex.Message)
+                    stbl = New String(0, 0) {}
 
                 Finally
                     Csvreader.Close()
