@@ -504,7 +504,7 @@ Public Class Form1
             End If
         Next
 
-        patternAdd(PattenName)
+        If Not patternAdd(PattenName) Then Exit Sub
         cmbPattern.Items.Add(PattenName)
         cmbPattern.Text = PattenName
         MessageBox.Show("パターンが「" & PattenName & "」という名前で保存されました")
@@ -526,14 +526,14 @@ Public Class Form1
                     MessageBoxButtons.YesNo
                         ) Then
             Dim Xname As String = cmbPattern.Text
-            patternUpdate(Xname)
+            If Not patternUpdate(Xname) Then Exit Sub
             MessageBox.Show("パターンが「" & Xname & "」が更新されました")
 
         End If
     End Sub
 
     'Pattern Add
-    Private Sub patternAdd(ByVal patternName As String)
+    Private Function patternAdd(ByVal patternName As String) As Boolean
         Dim xw As Microsoft.Office.Interop.Excel.Workbook
         Dim xws As Microsoft.Office.Interop.Excel.Worksheet
 
@@ -601,6 +601,7 @@ Public Class Form1
 
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Return False
         Finally
             xw.Close()
             xw = Nothing
@@ -608,11 +609,12 @@ Public Class Form1
 
         End Try
         saveFlg = True
+        Return True
 
-    End Sub
+    End Function
 
     'Pattern Update
-    Private Sub patternUpdate(ByVal patternName As String)
+    Private Function patternUpdate(ByVal patternName As String) As Boolean
         Dim xw As Microsoft.Office.Interop.Excel.Workbook
         Dim xws As Microsoft.Office.Interop.Excel.Worksheet
 
@@ -626,7 +628,7 @@ Public Class Form1
         '標準レイアウトは置き換えない
         If patternName = "標準レイアウト" Then
             MessageBox.Show("標準レイアウトは置き換えることはできません")
-            Exit Sub
+            Return False
         End If
 
         'Patternのファイル名
@@ -692,9 +694,11 @@ Public Class Form1
 
         Catch ex As Exception
             MessageBox.Show(ex.Message)
+            Return False
         End Try
+        Return True
 
-    End Sub
+    End Function
 
     'パターン削除
     Private Sub btnPatternDelete_Click(sender As Object, e As EventArgs) Handles btnPatternDelete.Click
