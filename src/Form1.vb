@@ -492,22 +492,22 @@ Public Class Form1
     'パターン登録ボタン
     Private Sub BtnPatternAdd_Click(sender As Object, e As EventArgs) Handles BtnPatternAdd.Click
 
-        Dim PattenName As String = InputBox("登録するパターン名を入力してください", "パターン登録", "")
+        Dim patternName As String = InputBox("登録するパターン名を入力してください", "パターン登録", "")
 
-        If PattenName = "" Then Exit Sub
+        If patternName = "" Then Exit Sub
 
         ' Exact, case-sensitive match against the names already listed.
         For Each Xname As String In cmbPattern.Items
-            If PattenName = Xname Then
+            If patternName = Xname Then
                 MessageBox.Show("既に登録されているパターン名です" + vbNewLine + "パターン登録ボタンをクリックして別のパターンを入力してください")
                 Exit Sub
             End If
         Next
 
-        If Not patternAdd(PattenName) Then Exit Sub
-        cmbPattern.Items.Add(PattenName)
-        cmbPattern.Text = PattenName
-        MessageBox.Show("パターンが「" & PattenName & "」という名前で保存されました")
+        If Not patternAdd(patternName) Then Exit Sub
+        cmbPattern.Items.Add(patternName)
+        cmbPattern.Text = patternName
+        MessageBox.Show("パターンが「" & patternName & "」という名前で保存されました")
 
     End Sub
 
@@ -547,7 +547,7 @@ Public Class Form1
         xw = New Microsoft.Office.Interop.Excel.Application().Workbooks.Add
         xws = CType(xw.Worksheets(1), Microsoft.Office.Interop.Excel.Worksheet)
 
-        Dim xl_SaveDir As String
+        Dim xlSaveFileName As String
 
         Dim r As Integer = 1
 
@@ -594,10 +594,10 @@ Public Class Form1
 
         Try
             '保存ファイル名
-            xl_SaveDir = layOutDir.FullName & patternName & ".xlsx"
+            xlSaveFileName = layOutDir.FullName & patternName & ".xlsx"
 
             'xlsファイルを保存
-            xw.SaveAs(xl_SaveDir)
+            xw.SaveAs(xlSaveFileName)
 
         Catch ex As Exception
             MessageBox.Show(ex.Message)
@@ -759,7 +759,7 @@ Public Class Form1
 
         Dim writeFileName As String = ""
         Dim outWriteFileName As String
-        Dim lXlOutFileName As String
+        Dim commandFile As String
         Dim strOutData As String
         Dim strIniFile As String
         Dim writeRow As Integer = 0
@@ -885,12 +885,12 @@ Public Class Form1
 
         'Configファイルの指定がある場合はそのファイルを実行する
 
-        lXlOutFileName = System.Configuration.ConfigurationManager.AppSettings("Command File")
+        commandFile = System.Configuration.ConfigurationManager.AppSettings("Command File")
 
         ' The configured command starts only after the output file has been closed.
-        If lXlOutFileName IsNot Nothing And lXlOutFileName <> "" Then
+        If commandFile IsNot Nothing And commandFile <> "" Then
             Try
-                Process.Start(lXlOutFileName)
+                Process.Start(commandFile)
 
             Catch ex As Exception
                 MessageBox.Show(ex.Message)
@@ -931,7 +931,7 @@ Public Class Form1
         Dim col As Integer
         Dim formulaStr As String
         Dim fixedValue As String
-        Dim dmyPoint As Integer
+        Dim nextCol As Integer
         Dim dRow As DataRow = CsvDataTable.Rows(i)
 
         For j As Integer = 0 To dgv1.Rows.Count - 1
@@ -993,14 +993,14 @@ Public Class Form1
                             ' split one source value into parts. Each part is quoted, and j is
                             ' advanced past the rows used. Example: value ABCDEFG with lengths 3,
                             ' 3, 3 gives "ABC","DEF","G".
-                            dmyPoint = dgv1.Rows(j + 1).Cells(4).Value
+                            nextCol = dgv1.Rows(j + 1).Cells(4).Value
                             'CSVテーブルに読込行列番号がある時
-                            If col = dmyPoint Then
+                            If col = nextCol Then
                                 length2 = dgv1.Rows(j + 1).Cells(2).Value
                                 If j + 1 < dgv1.Rows.Count - 1 Then
-                                    dmyPoint = dgv1.Rows(j + 2).Cells(4).Value
+                                    nextCol = dgv1.Rows(j + 2).Cells(4).Value
                                     'CSVテーブルに読込行列番号がある時
-                                    If col = dmyPoint Then
+                                    If col = nextCol Then
                                         Dim length3 As Integer = dgv1.Rows(j + 2).Cells(2).Value
                                         textLine = splitText(textValue, type, length1, length2, length3)
                                     Else
@@ -1118,25 +1118,25 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' Splits text into a c1 part and a c2 part. Text beyond c1 + c2 is dropped. Example: ABCDE
+    ''' Splits the value into a c1 part and a c2 part. Text beyond c1 + c2 is dropped. Example: ABCDE
     ''' with c1 = 2 and c2 = 2 gives AB and CD. Two elements are always returned, and the second is
-    ''' empty when the text fits in c1.
+    ''' empty when the value fits in c1.
     ''' </summary>
-    Private Function splitText(ByVal xlText As String, ByVal dType As String, ByVal c1 As Integer, ByVal c2 As Integer) As String()
+    Private Function splitText(ByVal value As String, ByVal dType As String, ByVal c1 As Integer, ByVal c2 As Integer) As String()
         Dim tText(1) As String
         If dType = "J" Then
-            xlText = StrConv(xlText, VbStrConv.Wide)
+            value = StrConv(value, VbStrConv.Wide)
         End If
-        If xlText.Length > c1 Then
-            tText(0) = xlText.Substring(0, c1)
-            If xlText.Length > c1 + c2 Then
-                tText(1) = xlText.Substring(c1, c2)
+        If value.Length > c1 Then
+            tText(0) = value.Substring(0, c1)
+            If value.Length > c1 + c2 Then
+                tText(1) = value.Substring(c1, c2)
             Else
-                tText(1) = xlText.Substring(c1)
+                tText(1) = value.Substring(c1)
             End If
 
         Else
-            tText(0) = xlText
+            tText(0) = value
             tText(1) = ""
 
         End If
@@ -1147,32 +1147,32 @@ Public Class Form1
     ''' Three-part version of splitText. Text beyond c1 + c2 + c3 is dropped, and missing parts are
     ''' empty strings.
     ''' </summary>
-    Private Function splitText(ByVal xlText As String, ByVal dType As String, ByVal c1 As Integer, ByVal c2 As Integer, ByVal c3 As Integer) As String()
+    Private Function splitText(ByVal value As String, ByVal dType As String, ByVal c1 As Integer, ByVal c2 As Integer, ByVal c3 As Integer) As String()
         Dim tText(2) As String
         If dType = "J" Then
-            xlText = StrConv(xlText, VbStrConv.Wide)
+            value = StrConv(value, VbStrConv.Wide)
         End If
-        If xlText.Length > c1 Then
-            tText(0) = xlText.Substring(0, c1)
+        If value.Length > c1 Then
+            tText(0) = value.Substring(0, c1)
             'テキストはまだ長い
-            If xlText.Length > c1 + c2 Then
-                tText(1) = xlText.Substring(c1, c2)
+            If value.Length > c1 + c2 Then
+                tText(1) = value.Substring(c1, c2)
                 'テキスト3行目データある
-                If xlText.Length > c1 + c2 + c3 Then
-                    tText(2) = xlText.Substring(c1 + c2, c3)
+                If value.Length > c1 + c2 + c3 Then
+                    tText(2) = value.Substring(c1 + c2, c3)
                 Else
                     '3行目以降はもう無い
-                    tText(2) = xlText.Substring(c1 + c2)
+                    tText(2) = value.Substring(c1 + c2)
                 End If
             Else
                 '2行目がもう無い
-                tText(1) = xlText.Substring(c1)
+                tText(1) = value.Substring(c1)
                 tText(2) = ""
             End If
 
         Else
             '1行目がもう無い
-            tText(0) = xlText
+            tText(0) = value
             tText(1) = ""
             tText(2) = ""
 
@@ -1198,16 +1198,16 @@ Public Class Form1
 
     ''コンボボックスの選択が変更されたときの処理
     Private Sub dataGridViewComboBox_SelectedIndexChanged(sender As Object, e As EventArgs)
-        Dim commbobox As DataGridViewComboBoxEditingControl = CType(sender, DataGridViewComboBoxEditingControl)
+        Dim editingControl As DataGridViewComboBoxEditingControl = CType(sender, DataGridViewComboBoxEditingControl)
         Dim iRow As DataGridViewRow = dgv1.CurrentRow
         Dim intVal As DataGridViewComboBoxCell = iRow.Cells(5)
 
         ' SelectedIndex is stored as the column number directly, because item 0 of the combo is
         ' the blank entry.
-        If commbobox.SelectedText.ToString() = " " Then
+        If editingControl.SelectedText.ToString() = " " Then
             iRow.Cells(4).Value = 0
         Else
-            iRow.Cells(4).Value = commbobox.SelectedIndex()
+            iRow.Cells(4).Value = editingControl.SelectedIndex()
         End If
         iRow = Nothing
 
@@ -1220,7 +1220,7 @@ Public Class Form1
     '       @SEQ   レコード順序　1から始まるシーケンスナンバー
     '       @DCALC 郵便番号早見表をみて到着日、配送日を計算する
     '       @TCONV tconv.csvを使って郵便番号コードの変換
-    Private Function usrFunction(ByVal strFunc As String, ByVal strFix As String, ByVal i As Integer, ByRef xlData As DataRow) As String
+    Private Function usrFunction(ByVal strFunc As String, ByVal strFix As String, ByVal i As Integer, ByRef indata As DataRow) As String
         ' Function names match in any letter case.
         strFunc = strFunc.ToUpper
         Dim result As String
@@ -1390,7 +1390,7 @@ Public Class Form1
                     ParaFlg = True
                 End If
             End If
-            stVal = PostCheck(paraText, xlData)
+            stVal = PostCheck(paraText, indata)
             result = stVal
 
         ElseIf InStr(strFunc, "@TCONV") = 1 Then
@@ -1403,7 +1403,7 @@ Public Class Form1
             ' CInt throw.
             Dim paraint As Integer = CInt(strFunc.Substring(6).Replace("(", "").Replace(")", ""))
 
-            stVal = TconvCheck(paraint, xlData)
+            stVal = TconvCheck(paraint, indata)
             result = stVal
         Else
             ' An unknown function name gives an empty field.
