@@ -813,7 +813,7 @@ Public Class Form1
                 Dim sb As New StringBuilder(1024)
                 ' The INI section is the pattern name and the key is "out". A value found there
                 ' overrides the output path from the .config file.
-                If CInt(GetPrivateProfileString(cusCmbPattern, "out", "", sb, sb.Capacity - 1, strCusConfigFile)) > 0 Then
+                If GetPrivateProfileString(cusCmbPattern, "out", "", sb, sb.Capacity - 1, strCusConfigFile) > 0 Then
                     strIniFile = sb.ToString()
 
                     If InStr(strIniFile, "%USERPROFILE%\Desktop") > 0 Then
@@ -1200,14 +1200,13 @@ Public Class Form1
     Private Sub dataGridViewComboBox_SelectedIndexChanged(sender As Object, e As EventArgs)
         Dim editingControl As DataGridViewComboBoxEditingControl = CType(sender, DataGridViewComboBoxEditingControl)
         Dim iRow As DataGridViewRow = dgv1.CurrentRow
-        Dim intVal As DataGridViewComboBoxCell = iRow.Cells(5)
 
         ' SelectedIndex is stored as the column number directly, because item 0 of the combo is
         ' the blank entry.
-        If editingControl.SelectedText.ToString() = " " Then
+        If editingControl.SelectedText = " " Then
             iRow.Cells(4).Value = 0
         Else
-            iRow.Cells(4).Value = editingControl.SelectedIndex()
+            iRow.Cells(4).Value = editingControl.SelectedIndex
         End If
         iRow = Nothing
 
@@ -1220,11 +1219,10 @@ Public Class Form1
     '       @SEQ   レコード順序　1から始まるシーケンスナンバー
     '       @DCALC 郵便番号早見表をみて到着日、配送日を計算する
     '       @TCONV tconv.csvを使って郵便番号コードの変換
-    Private Function usrFunction(ByVal strFunc As String, ByVal strFix As String, ByVal i As Integer, ByRef indata As DataRow) As String
+    Private Function usrFunction(ByVal strFunc As String, ByVal strFix As String, ByVal i As Integer, ByVal indata As DataRow) As String
         ' Function names match in any letter case.
         strFunc = strFunc.ToUpper
         Dim result As String
-        Dim stVal As String = ""
 
         'NOWSEQ用固定文字列アレンジ文字列
         Dim strText As String
@@ -1262,8 +1260,7 @@ Public Class Form1
                 ' table in chkDate.
                 shStrDate = chkDate(dispDate)   '営業日チェック　問題ないデータなら指定値
             End If
-            stVal = shStrDate
-            result = stVal
+            result = shStrDate
 
             '@TODAY(+10)
             '@NOWSEQ(5)
@@ -1310,8 +1307,7 @@ Public Class Form1
 
             ' Example: fixed value A, @NOWSEQ(3), second record gives A followed by yyyyMMddHHmmss
             ' and 002.
-            stVal = strFix & dispDate & seqText
-            result = stVal
+            result = strFix & dispDate & seqText
 
         ElseIf InStr(strFunc, "@SEQ") = 1 Then
 
@@ -1345,8 +1341,7 @@ Public Class Form1
                     seqs = seqNum.ToString()
             End Select
 
-            stVal = seqs
-            result = stVal
+            result = seqs
 
         ElseIf InStr(strFunc, "@SDATE") = 1 Then
             'すでに大元のrecord==0の時に日付の質問を1回しているか
@@ -1366,13 +1361,12 @@ Public Class Form1
                 End If
                 ParaFlg = True
             End If
-            stVal = DateTime.Now.ToString("yyyyMMdd")
-            result = stVal
+            result = DateTime.Now.ToString("yyyyMMdd")
 
         ElseIf InStr(strFunc, "@DCALC") = 1 Then
             ' Parameters are split on commas after the brackets are removed. @DCALC(@SDATE,3,7)
             ' gives @SDATE, 3 and 7. PostCheck reads all three entries.
-            Dim paraText() As String = (strFunc.Substring(6).Replace("(", "").Replace(")", "").Split(","c))
+            Dim paraText() As String = strFunc.Substring(6).Replace("(", "").Replace(")", "").Split(","c)
 
             If UBound(paraText) > 0 Then
                 ' The shipping date question is shared with @SDATE through ParaFlg, so it is asked
@@ -1390,8 +1384,7 @@ Public Class Form1
                     ParaFlg = True
                 End If
             End If
-            stVal = PostCheck(paraText, indata)
-            result = stVal
+            result = PostCheck(paraText, indata)
 
         ElseIf InStr(strFunc, "@TCONV") = 1 Then
             If TconvTable.Rows.Count = 0 Then
@@ -1403,11 +1396,10 @@ Public Class Form1
             ' CInt throw.
             Dim paraint As Integer = CInt(strFunc.Substring(6).Replace("(", "").Replace(")", ""))
 
-            stVal = TconvCheck(paraint, indata)
-            result = stVal
+            result = TconvCheck(paraint, indata)
         Else
             ' An unknown function name gives an empty field.
-            result = stVal
+            result = ""
         End If
 
         Return result
@@ -1517,7 +1509,7 @@ Public Class Form1
                         stdRow = UBound(textLine)
                     End If
 
-                    stdCol = UBound((Split(textLine(0), ",")))
+                    stdCol = UBound(Split(textLine(0), ","))
                     Dim prmstbl(stdRow, stdCol) As String
 
                     For nCnt As Integer = 1 To stdRow
@@ -1594,7 +1586,7 @@ nextProc:
                     ' The first matching row wins. Its column 2 is the number of days to add.
                     ' Example: code 1234567 matches row 12, and a value of 2 adds two days.
                     For pCnt = 0 To PostTable.Rows.Count - 1
-                        Dim Prow As DataRow = CType(PostTable.Rows(pCnt), DataRow)
+                        Dim Prow As DataRow = PostTable.Rows(pCnt)
                         If Prow(0).ToString() = lstr Then
                             lNum1 = CInt(Prow(2).ToString())
                             Exit For
@@ -1625,7 +1617,7 @@ nextProc:
         End If
         Dim lstr As String = indata(col - 1).ToString
         For pCnt = 0 To TconvTable.Rows.Count - 1
-            Dim Prow As DataRow = CType(TconvTable.Rows(pCnt), DataRow)
+            Dim Prow As DataRow = TconvTable.Rows(pCnt)
             If lstr = Prow(0).ToString() Then
                 lstrTconv = Prow(1).ToString()
                 Exit For
