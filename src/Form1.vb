@@ -233,7 +233,7 @@ Public Class Form1
         Dim csvdTable As New DataTable
         Dim r As Integer = 0
         Dim c As Integer = 0
-        Dim csvDt As String()
+        Dim csvFields As String()
         Dim titleFlg As Boolean = True
 
         '区切り文字の設定
@@ -242,12 +242,12 @@ Public Class Form1
 
         Try
             Do While Not csvParser.EndOfData
-                csvDt = csvParser.ReadFields
+                csvFields = csvParser.ReadFields
                 'ダブルクォーテーションを取り除く
                 If titleFlg Then
                     ' The first record becomes the column names. A later record with more fields
                     ' than the header throws, and the rows read so far are returned.
-                    For Each csvfValue As String In csvDt
+                    For Each csvfValue As String In csvFields
                         Dim tmpvalue As String = csvfValue.Replace("""", "")
                         csvdTable.Columns.Add(tmpvalue)
                         c += 1
@@ -255,7 +255,7 @@ Public Class Form1
                     titleFlg = False
                 Else
                     csvdTable.Rows.Add()
-                    For Each csvfValue As String In csvDt
+                    For Each csvfValue As String In csvFields
                         Dim tmpvalue As String = csvfValue.Replace("""", "")
                         csvdTable.Rows(r).Item(c) = tmpvalue
                         c += 1
