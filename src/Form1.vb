@@ -1080,7 +1080,6 @@ Public Class Form1
                         ' An empty source value falls back to the fixed value, quoted when it
                         ' contains a comma.
                         If dRow(col - 1).ToString() = "" Then
-                            type = row.Cells(1).Value.ToString()
                             length1 = row.Cells(2).Value
                             fixedValue = row.Cells(6).Value.ToString()
 
